@@ -48,8 +48,7 @@ Module Program
     Private Sub getconfig(ByVal filename As String)
         If File.Exists(filename) Then
             Dim sr As StreamReader = File.OpenText(filename)
-            Dim line As String
-            line = sr.ReadLine()
+            Dim line As String = ""
             Do While line IsNot Nothing
                 line = sr.ReadLine()
                 If line IsNot Nothing Then
