@@ -107,11 +107,11 @@ Module Program
         argument3 = argument3.Replace("_", " ")
 
         ' remove anything within square brackets
-        argument2 = Regex.Replace(argument2, "\[[^\\s]*\]", "")
-        argument3 = Regex.Replace(argument3, "\[[^\\s]*\]", "")
+        argument2 = Regex.Replace(argument2, "\[[^\s]*\]", "")
+        argument3 = Regex.Replace(argument3, "\[[^\s]*\]", "")
 
         log(getver(), INFO)
-        log("Basedir - {0}" + basedir, DEBUG)
+        log("Basedir - " + basedir, DEBUG)
         log("0 - " + Environment.GetCommandLineArgs()(0), DEBUG)
         log("1 - " + argument1, DEBUG)
         log("2 - " + argument2, DEBUG)
