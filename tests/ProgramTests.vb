@@ -28,11 +28,11 @@ Public Class ProgramTests
         Return File.ReadAllText(Path.Combine(dir, name))
     End Function
 
-    ' Opens a listener on 127.0.0.1 for one GET; url is set to a geturl for it, the task gives the request line.
-    Private Shared Function Listen(ByRef url As String) As Task(Of String)
+    ' Opens a listener on 127.0.0.1 for one GET and sets it as geturl in dir's fbconfig.txt; the task gives the request line.
+    Private Shared Function Listen(ByVal dir As String) As Task(Of String)
         Dim server As New TcpListener(IPAddress.Loopback, 0)
         server.Start()
-        url = "http://127.0.0.1:" & CType(server.LocalEndpoint, IPEndPoint).Port & "/?"
+        File.WriteAllText(Path.Combine(dir, "fbconfig.txt"), "geturl=http://127.0.0.1:" & CType(server.LocalEndpoint, IPEndPoint).Port & "/?" & NL)
         Return Task.Run(Function()
                             Using client As TcpClient = server.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
                                 Dim reader As New StreamReader(stream)
@@ -62,9 +62,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub StartShowsSelectionAndSendsStatus()
         Dim dir As String = NewFolder()
-        Dim url As String = Nothing
-        Dim request As Task(Of String) = Listen(url)
-        File.WriteAllText(Path.Combine(dir, "fbconfig.txt"), "geturl=" & url & NL)
+        Dim request As Task(Of String) = Listen(dir)
         Run(dir, "9", "Tom_&_Jerry", "NES")
         Run(dir, "3")
         Assert.Equal("Tom & Jerry" & NL, Read(dir, "obsargs1.txt"))
@@ -76,9 +74,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub ExitEmptiesOverlayKeepsSelectionAndSendsStatus()
         Dim dir As String = NewFolder()
-        Dim url As String = Nothing
-        Dim request As Task(Of String) = Listen(url)
-        File.WriteAllText(Path.Combine(dir, "fbconfig.txt"), "geturl=" & url & NL)
+        Dim request As Task(Of String) = Listen(dir)
         For Each name As String In {"args1.txt", "obsargs1.txt"}
             File.WriteAllText(Path.Combine(dir, name), "Tetris" & NL)
         Next
