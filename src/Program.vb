@@ -71,6 +71,7 @@ Module Program
                                         logit = Val(strsplit(1))
                                 End Select
                             Else
+                                sr.Close()
                                 Exit Sub
                             End If
                         End If
@@ -173,6 +174,7 @@ Module Program
                 requestget = WebRequest.Create(New Uri(model))
                 Dim responseget As WebResponse = requestget.GetResponse()
                 log("URL response = " + responseget.ContentLength.ToString, INFO)
+                responseget.Close()
                 'GET rquest, ingnore the response.
             Else
                 ' Without a URL this returns at once, which also skips the debug key wait below.
@@ -189,6 +191,7 @@ Module Program
                 requestget = WebRequest.Create(New Uri(model))
                 Dim responseget As WebResponse = requestget.GetResponse()
                 log("URL response = " + responseget.ContentLength.ToString, INFO)
+                responseget.Close()
             Else
                 Exit Sub
             End If
