@@ -26,9 +26,9 @@ Module Program
     Private Sub log(ByVal text As String, ByVal level As Short)
         Dim logtext As String
         Select Case level
-            Case 1
+            Case INFO
                 logtext = "INFO"
-            Case 2
+            Case DEBUG
                 logtext = "DEBUG"
             Case Else
                 logtext = "OTHER"
