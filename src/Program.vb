@@ -169,9 +169,9 @@ Module Program
                 ' query parameter can follow, for example with "?".
                 argument2 = UrlEncode(argument2)
                 argument3 = UrlEncode(argument3)
-                Dim model As String = geturl + "status=1&plat=" + argument3 + "&title=" + argument2
-                log("Calling URL - " + model, INFO)
-                requestget = WebRequest.Create(New Uri(model))
+                Dim url As String = geturl + "status=1&plat=" + argument3 + "&title=" + argument2
+                log("Calling URL - " + url, INFO)
+                requestget = WebRequest.Create(New Uri(url))
                 Dim responseget As WebResponse = requestget.GetResponse()
                 log("URL response = " + responseget.ContentLength.ToString, INFO)
                 responseget.Close()
@@ -187,8 +187,8 @@ Module Program
             File.Create(obsfile2).Dispose()
 
             If geturl <> "" Then
-                Dim model As String = geturl + "status=99&plat=&title="
-                requestget = WebRequest.Create(New Uri(model))
+                Dim url As String = geturl + "status=99&plat=&title="
+                requestget = WebRequest.Create(New Uri(url))
                 Dim responseget As WebResponse = requestget.GetResponse()
                 log("URL response = " + responseget.ContentLength.ToString, INFO)
                 responseget.Close()
